@@ -387,7 +387,7 @@ Partial Public Class Prober
         mdX2HomeMoveBackMicrons = dMoveBackX
 
         mdEncoderY2Correction = dEncoderY
-        mdY2ShortResolutionFactor = (1 / (100 + dMotorShortY))
+        mdY2ShortResolutionFactor = (1 / (100 + dMotorLongY))
         mdY2LongResolutionFactor = (1 / (100 + dMotorLongY))
         mdY2CorrectionResolutionFactor = 1 / (0.4 + dMotorShortY)
         mdY2HomeMoveBackMicrons = dMoveBackY

@@ -14,7 +14,6 @@ Partial Public Class Prober
 
 
 
-    Private Const mcMaxCorrectionRS As Double = 10
 #End Region
 #Region "Primary Prober Variables"
 

@@ -466,7 +466,7 @@ Partial Public Class Prober
 
     End Function
 
-    Public Function GetCalibrationLocation(ByVal sSecure As String, ByVal iController As Integer, ByVal iLocation As Integer, ByVal sInfo As String) As ProberError
+    Public Function GetCalibrationLocation(ByVal sSecure As String, ByVal iController As Integer, ByVal iLocation As Integer, ByRef sInfo As String) As ProberError
 
 
         Dim iError As ProberError

@@ -138,7 +138,6 @@ Partial Public Class Prober
   '10% error per one correction Z=500, X,Y=2500 so 5080.
   'Note Z correction would not work if X,Y files not merged
   'Note Z error can stick from changing tips
-  Const mcMaxCorrectionXY As Double = 25400    'microns, 1 inch
   Private mpsSlot As ProberSlot = ProberSlot.Top
 
   Private gbInit As Boolean
@@ -252,17 +251,14 @@ Partial Public Class Prober
        Init = ProberError.None
 
        Try
-           ' These lines run before the AlreadyInit check. A repeated call therefore still resets
-           ' both mounted flags to True and replaces the stored serial number, even though it
-           ' then returns AlreadyInit.
-           gZ1NFSAMounted = True  'Assume NFSA is mounted
-           gZ2NFSAMounted = True
-           msSerialNumber = sActivationSerialNumber
-
            If gbInit Then
                Init = ProberError.AlreadyInit
                Exit Function
            End If
+
+           gZ1NFSAMounted = True  'Assume NFSA is mounted
+           gZ2NFSAMounted = True
+           msSerialNumber = sActivationSerialNumber
 
            gbAccuracyErrors = bAccuracyErrors
 
