@@ -7,15 +7,12 @@ Public Class JobTests
     <Fact>
     Public Sub FindPortFindsTheFirstPortWhereAProberAnswers()
         Dim asSaved(10) As String
-        Dim oClosed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        oClosed.Start()
-        oClosed.Stop()
         For i As Integer = 1 To 10
             asSaved(i) = Environment.GetEnvironmentVariable("DORROVEL_COM" & i)
             Environment.SetEnvironmentVariable("DORROVEL_COM" & i, Nothing)
         Next
         Try
-            Environment.SetEnvironmentVariable("DORROVEL_COM2", oClosed.LocalEndpoint.ToString())
+            Environment.SetEnvironmentVariable("DORROVEL_COM2", ClosedAddress())
             StartStandIn(PT.ProberAccess, SerialOf(PT.ProberAccess), 4)
             Assert.Equal(4, New Prober().FindPort(9600))
             Environment.SetEnvironmentVariable("DORROVEL_COM4", Nothing)

@@ -36,11 +36,8 @@ Public Class RuleTests
 
     <Fact>
     Public Sub InitOfAPortWithNoProberReturnsPortUnavailable()
-        Dim oClosed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        oClosed.Start()
-        oClosed.Stop()
         Environment.SetEnvironmentVariable("DORROVEL_COM9", Nothing)
-        Environment.SetEnvironmentVariable("DORROVEL_COM10", oClosed.LocalEndpoint.ToString())
+        Environment.SetEnvironmentVariable("DORROVEL_COM10", ClosedAddress())
         Assert.Equal(PE.PortUnavailable, New Prober().Init(PT.ProberAccess, Prober.ProberPort.COM9))
         Assert.Equal(PE.PortUnavailable, New Prober().Init(PT.ProberTHP, Prober.ProberPort.COM10))
     End Sub

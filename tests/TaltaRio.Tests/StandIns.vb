@@ -30,6 +30,16 @@ Public Module StandIns
     End Function
 
     ''' <summary>
+    ''' A loopback address where nothing listens.
+    ''' </summary>
+    Public Function ClosedAddress() As String
+        Dim oClosed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oClosed.Start()
+        oClosed.Stop()
+        Return oClosed.LocalEndpoint.ToString()
+    End Function
+
+    ''' <summary>
     ''' A Prober connected to a new stand-in of its model at the scratch port.
     ''' </summary>
     Public Function Connect(ByVal ptModel As Prober.ProberType, Optional ByRef oStandIn As ProberStandIn = Nothing, Optional ByVal bAccuracyErrors As Boolean = False) As Prober
