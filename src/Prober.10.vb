@@ -112,7 +112,7 @@ Partial Public Class Prober
                         dY2Microns = mdMaxY2TravelMicrons
                     ElseIf dY2Microns < mdOffsetDeltaY Then
                         dY2Delta = mdOffsetDeltaY - dY2Last
-                        dY2Microns = 0.0
+                        dY2Microns = mdOffsetDeltaY
                     Else
                         dY2Delta = dY2Microns - dY2Last
                     End If
@@ -665,6 +665,9 @@ Partial Public Class Prober
                                 Return ProberError.Timeout
                             End If
                         End If
+                    Else
+                        gLastErrorInfo &= " AK~" 'Add the Command to the Error Reply
+                        Return ProberError.Timeout
                     End If 'End of Second Read Call 
                 End If
             Else

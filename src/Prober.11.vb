@@ -79,7 +79,7 @@ Partial Public Class Prober
                 Case Else
                     eStatus = LimitSwitchXY(bX1Switch, bY1Switch)
             End Select
-            Return ProberError.None
+            Return eStatus
         Catch ex As Exception
             gLastErrorInfo = "Limit Switch XYXY Error: " & ex.Message
             Return ProberError.SoftwareError
@@ -102,6 +102,10 @@ Partial Public Class Prober
                     Else
                         eStatus = (SendSerialCommand("LD " & miZMotor & " WC "))
                     End If
+                    If eStatus <> ProberError.None Then
+                        SetMotorController("0")
+                        Return eStatus
+                    End If
                     If bZ2Switch = True Then
                         eStatus = (SendSerialCommand("LE " & miZ2Motor & " WC "))
                     Else
@@ -123,7 +127,7 @@ Partial Public Class Prober
                 Case Else
                     eStatus = LimitSwitchZ(bZ1Switch)
             End Select
-            Return ProberError.None
+            Return eStatus
         Catch ex As Exception
             gLastErrorInfo = "Limit Switch ZZ Error: " & ex.Message
             Return ProberError.SoftwareError
@@ -348,6 +352,10 @@ Partial Public Class Prober
 
             ' See if the line segments intersect.
             If SegmentsIntersect(X11, Y11, X12, Y12, X21, Y21, X22, Y22) Then
+                ' The segments cross at the share t of segment one.
+                Dim t As Double = ((X21 - X11) * (Y22 - Y21) - (Y21 - Y11) * (X22 - X21)) / ((X12 - X11) * (Y22 - Y21) - (Y12 - Y11) * (X22 - X21))
+                near_x1 = X11 + t * (X12 - X11)
+                near_y1 = Y11 + t * (Y12 - Y11)
                 near_x2 = near_x1
                 near_y2 = near_y1
                 Return 0
@@ -369,10 +377,10 @@ Partial Public Class Prober
                     test_dist = DistToSegment(X11, Y11, X21, Y21, X22, Y22, test_near_x, test_near_y)
                     If test_dist < dist Then
                         dist = test_dist
-                        near_x1 = test_near_x
-                        near_y1 = test_near_y
-                        near_x2 = X11
-                        near_y2 = Y11
+                        near_x1 = X11
+                        near_y1 = Y11
+                        near_x2 = test_near_x
+                        near_y2 = test_near_y
                     End If
                     Return dist
                 End If
@@ -398,10 +406,10 @@ Partial Public Class Prober
                 X21, Y21, X22, Y22, test_near_x, test_near_y)
             If test_dist < dist Then
                 dist = test_dist
-                near_x1 = test_near_x
-                near_y1 = test_near_y
-                near_x2 = X11
-                near_y2 = Y11
+                near_x1 = X11
+                near_y1 = Y11
+                near_x2 = test_near_x
+                near_y2 = test_near_y
             End If
 
             ' X12, Y12 to segment 2.

@@ -432,16 +432,17 @@ Partial Public Class Prober
     End Function
 
     ''' <summary>
-    ''' Maps a head 1 coordinate into head 2's frame in place: X is shifted and Y is mirrored about
-    ''' the offset. With the same offsets, (50000, 10000) becomes (4500, 2500). Always returns True.
+    ''' Maps a head 1 coordinate into head 2's frame in place, the inverse of ConvertXY2ToXY1: X is
+    ''' mirrored about the offset and the offset is taken off Y. With the same offsets, (35500,
+    ''' 14500) becomes (10000, 2000). Always returns True.
     ''' </summary>
     Public Function ConvertXY1ToXY2(ByRef dX As Double, ByRef dY As Double, Optional ByVal bProbe As Boolean = False) As Boolean
         If bProbe = True Then
-            dX = dX - mdOffsetDeltaProbeX
-            dY = mdOffsetDeltaProbeY - dY
+            dX = mdOffsetDeltaProbeX - dX
+            dY = dY - mdOffsetDeltaProbeY
         Else
-            dX = dX - mdOffsetDeltaX
-            dY = mdOffsetDeltaY - dY
+            dX = mdOffsetDeltaX - dX
+            dY = dY - mdOffsetDeltaY
         End If
         ConvertXY1ToXY2 = True
     End Function

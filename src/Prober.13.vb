@@ -188,6 +188,7 @@ Partial Public Class Prober
             Case Else
                 ptProber = ProberType.None
         End Select
+        Return ptProber <> ProberType.None
 
     End Function
     Public Sub SetSlot(ByVal psSlot As ProberSlot)

@@ -201,6 +201,7 @@ Handle_THP:
             If bSmoothMove Then
                 SetMotorRate(miDHCalSpacing)
                 eError = SendSerialCommand("RN ")
+                If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
             End If
 
             ' No move is sent when no axis has steps, but the rate change and acknowledge below
@@ -211,10 +212,11 @@ Handle_THP:
                 Case 1
                     sMove = "V1 " & sCommand(0) & "WC "
                     eError = SendSerialCommand(sMove)
-                    ' After a failed move, "RY " is sent and its result is returned, not the move
-                    ' error.
+                    ' After a failed move, "RY " (and a smooth move's normal rate) is restored and
+                    ' the move error is returned.
                     If eError <> ProberError.None Then
-                        eError = SendSerialCommand("RY ")
+                        If bSmoothMove Then SetMotorRate(mgiXYRate)
+                        SendSerialCommand("RY ")
                         MoveXYXYDistanceCal = eError
                         Exit Function
                     End If
@@ -230,7 +232,8 @@ Handle_THP:
                     End If
                     eError = SendSerialCommand(sMove)
                     If eError <> ProberError.None Then
-                        eError = SendSerialCommand("RY ")
+                        If bSmoothMove Then SetMotorRate(mgiXYRate)
+                        SendSerialCommand("RY ")
                         MoveXYXYDistanceCal = eError
                         Exit Function
                     End If
@@ -259,7 +262,8 @@ Handle_THP:
                     End If
                     eError = SendSerialCommand(sMove)
                     If eError <> ProberError.None Then
-                        eError = SendSerialCommand("RY ")
+                        If bSmoothMove Then SetMotorRate(mgiXYRate)
+                        SendSerialCommand("RY ")
                         MoveXYXYDistanceCal = eError
                         Exit Function
                     End If
@@ -326,7 +330,7 @@ Handle_THP:
                                 If alSteps(1) >= alSteps(3) Then
                                     sMove = "V4 " & sCommand(1) & sCommand(3) & sCommand(0) & sCommand(2) & "WC "
                                 Else
-                                    sMove = "V4 " & sCommand(3) & sCommand(1) & sCommand(0) & sCommand(2) & "WC"
+                                    sMove = "V4 " & sCommand(3) & sCommand(1) & sCommand(0) & sCommand(2) & "WC "
                                 End If
                             End If
                         Else
@@ -364,7 +368,8 @@ Handle_THP:
 
                     eError = SendSerialCommand(sMove)
                     If eError <> ProberError.None Then
-                        eError = SendSerialCommand("RY ")
+                        If bSmoothMove Then SetMotorRate(mgiXYRate)
+                        SendSerialCommand("RY ")
                         MoveXYXYDistanceCal = eError
                         Exit Function
                     End If

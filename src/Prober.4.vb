@@ -439,7 +439,8 @@ Partial Public Class Prober
 
                     'Set Motor Controller to X (Z) with command
                     ' System Controller...
-                    SetMotorController(iController.ToString)
+                    iError = SetMotorController(iController.ToString)
+                    If iError <> ProberError.None Then Return iError
 
                     sCmd = "PL" + iLocation.ToString + " OSS" + Chr(34)
                     ' Location blocks are 240 characters wide.
@@ -447,10 +448,11 @@ Partial Public Class Prober
                     sCmd = sCmd + sInfo + Chr(34)
                     sCmd = sCmd + ". SAV1 "
                     iError = SendSerialCommand(sCmd)
-                    If iError <> ProberError.None Then Return iError
+                    If iError <> ProberError.None Then SetMotorController("0") : Return iError
 
                     'Recieve data
                     iError = RecieveSerialData(1, sData, 10000)
+                    SetMotorController("0")
                     If iError <> ProberError.None Then Return iError
 
                 Case Else
@@ -486,16 +488,18 @@ Partial Public Class Prober
                     sInfo = ""
                     'Set Motor Controller to X (Z) with command
                     ' System Controller...
-                    SetMotorController(iController.ToString)
+                    iError = SetMotorController(iController.ToString)
+                    If iError <> ProberError.None Then Return iError
 
                     ' Query form is "PX", the location and a double quote, so location 7 sends
                     ' PX7".
                     sCmd = "PX" + iLocation.ToString + Chr(34)
                     iError = SendSerialCommand(sCmd)
-                    If iError <> ProberError.None Then Return iError
+                    If iError <> ProberError.None Then SetMotorController("0") : Return iError
 
                     'Recieve data
                     iError = RecieveSerialData(-1, sInfo, 10000)
+                    SetMotorController("0")
                     If iError <> ProberError.None Then Return iError
 
                 ' Other types send nothing and return None.

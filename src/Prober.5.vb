@@ -121,7 +121,7 @@ Partial Public Class Prober
                             Return ProberError.Calibration
                         End If
 
-                        rError = RecieveSerialData(40, sResult, 2000)
+                        rError = RecieveSerialData(80, sResult, 2000)
                     End If
 
                     If rError = ProberError.None Then
@@ -343,6 +343,7 @@ Partial Public Class Prober
                         For Each sItem In Items
                             If sItem = "" Then
                                 Me.gLastErrorInfo = "Z Calibration Value Blank " & X.ToString & " [" & sResult & "]"
+                                Me.SetMotorController("0")
                                 Return ProberError.Calibration
                             End If
                             Select Case X

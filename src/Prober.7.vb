@@ -131,6 +131,9 @@ Partial Public Class Prober
                             gLastErrorInfo = "Timeout After Wrong Data = " + 10000.ToString + " Command [AK~ ] Data = [" + sResponse + "]"
                             Return ProberError.Timeout
                         End If
+                    Else
+                        gLastErrorInfo += " AK~"
+                        Return ProberError.Timeout
                     End If
                 End If
             End If

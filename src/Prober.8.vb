@@ -288,6 +288,7 @@ Partial Public Class Prober
                     If bFullStep Then
                         SetMotorRate(miDHCalSpacing)
                         tmperr = SendSerialCommand("RN ")
+                        If tmperr <> ProberError.None Then Return tmperr
                     End If
 
                     ' Entries are joined largest signed step count first, so "V2", "V3" or "V4"
@@ -299,11 +300,11 @@ Partial Public Class Prober
                         Case 1
                             sCmd = "V1 " & sMove(0) & "WC "
                             tmperr = SendSerialCommand(sCmd)
-                            ' A failed move command still sends "RY " before returning. The error
-                            ' code returned is the result of that "RY " send, not of the move
-                            ' itself.
+                            ' A failed move command still sends "RY " (and restores a full-step
+                            ' move's normal rate) before returning the move's error.
                             If tmperr <> ProberError.None Then
-                                tmperr = SendSerialCommand("RY ")
+                                If bFullStep Then SetMotorRate(mgiXYRate)
+                                SendSerialCommand("RY ")
                                 Return tmperr
                             End If
                         Case 2
@@ -315,7 +316,8 @@ Partial Public Class Prober
                             End If
                             tmperr = SendSerialCommand(sCmd)
                             If tmperr <> ProberError.None Then
-                                tmperr = SendSerialCommand("RY ")
+                                If bFullStep Then SetMotorRate(mgiXYRate)
+                                SendSerialCommand("RY ")
                                 Return tmperr
                             End If
                         Case 3
@@ -344,7 +346,8 @@ Partial Public Class Prober
                             End If
                             tmperr = SendSerialCommand(sCmd)
                             If tmperr <> ProberError.None Then
-                                tmperr = SendSerialCommand("RY ")
+                                If bFullStep Then SetMotorRate(mgiXYRate)
+                                SendSerialCommand("RY ")
                                 Return tmperr
                             End If
                         Case 4
@@ -409,7 +412,7 @@ Partial Public Class Prober
                                         If lSteps(1) >= lSteps(3) Then
                                             sCmd = "V4 " & sMove(1) & sMove(3) & sMove(0) & sMove(2) & "WC "
                                         Else
-                                            sCmd = "V4 " & sMove(3) & sMove(1) & sMove(0) & sMove(2) & "WC"
+                                            sCmd = "V4 " & sMove(3) & sMove(1) & sMove(0) & sMove(2) & "WC "
                                         End If
                                     End If
                                 Else
@@ -446,7 +449,8 @@ Partial Public Class Prober
                             End If
                             tmperr = SendSerialCommand(sCmd)
                             If tmperr <> ProberError.None Then
-                                tmperr = SendSerialCommand("RY ")
+                                If bFullStep Then SetMotorRate(mgiXYRate)
+                                SendSerialCommand("RY ")
                                 Return tmperr
                             End If
                     End Select
@@ -503,6 +507,7 @@ Partial Public Class Prober
                     ' On THP the encoder is queried with "!QE" even for Z. The other types use
                     ' "!QL" for Z and "!QE" otherwise.
                     tmperr = SendSerialCommand("!QE " & iMotor & " WC ")
+                    If tmperr <> ProberError.None And bZ Then SetMotorController("0")
                 Case ProberType.ProberAccess, ProberType.ProberAccessUSB, ProberType.ProberAccessII1Pin, ProberType.ProberCustom
                     If bZ Then
                         tmperr = SendSerialCommand("!QL " & iMotor & " WC ")
@@ -541,8 +546,7 @@ Partial Public Class Prober
                 End Select
                 If tmperr <> ProberError.None Then
                     If ptProber = ProberType.ProberTHP And bZ Then
-                        tmperr = SetMotorController("0")
-                        If tmperr <> ProberError.None Then Return tmperr
+                        SetMotorController("0")
                     End If
                     Return tmperr
                 End If
@@ -567,8 +571,7 @@ Partial Public Class Prober
                     ' returned.
                     dLocation = 0
                     If ptProber = ProberType.ProberTHP And bZ Then
-                        tmperr = SetMotorController("0")
-                        If tmperr <> ProberError.None Then Return tmperr
+                        SetMotorController("0")
                     End If
                     Return tmperr
                 End If

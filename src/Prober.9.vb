@@ -213,15 +213,14 @@ Partial Public Class Prober
                     Else : dAdjustY1 = dY1Microns - dCommonY1
                     End If
 
-                    ' dAdjustX2 is current minus target, the opposite sign of the other three
-                    ' adjustments. The dAdjust values are read only by the message box below.
+                    ' The dAdjust values are read only by the message box below.
                     If dX2Microns > mdMaxXTravelMicrons + dX2Offset Then
-                        dAdjustX2 = dCommonX2 - (mdMaxXTravelMicrons + dX2Offset)
+                        dAdjustX2 = mdMaxXTravelMicrons + dX2Offset - dCommonX2
                         dX2Microns = mdMaxXTravelMicrons + dX2Offset
                     ElseIf dX2Microns < 0 Then
-                        dAdjustX2 = dCommonX2
+                        dAdjustX2 = -dCommonX2
                         dX2Microns = 0
-                    Else : dAdjustX2 = dCommonX2 - dX2Microns
+                    Else : dAdjustX2 = dX2Microns - dCommonX2
                     End If
 
                     If dY2Microns > mdMaxYTravelMicrons + dY2Offset Then
@@ -455,6 +454,10 @@ Partial Public Class Prober
                     iZ2Steps = MicronsToSteps(dZ2Distance, mdZ2ResolutionFactor)
 
                     iProberError = SetMotorRate(mgiZRate)
+                    If iProberError <> ProberError.None Then
+                        SetMotorController("0")
+                        Return iProberError
+                    End If
 
                     ' Both axes non-zero with Z2 enabled sends one V2. Z1 alone, or Z1 with Z2
                     ' disabled, sends V1 for Z1 and drops the Z2 distance. A zero Z1 sends V1 for
@@ -577,6 +580,10 @@ Partial Public Class Prober
                     iZ2Steps = MicronsToSteps(dZ2Distance, mdZ2ResolutionFactor)
 
                     iProberError = SetMotorRate(mgiZRate)
+                    If iProberError <> ProberError.None Then
+                        SetMotorController("0")
+                        Return iProberError
+                    End If
 
                     If iZSteps <> 0 Then
 

@@ -178,9 +178,15 @@ Public Class JobTests
 
     <Fact>
     Public Sub LimitSwitchesAreSetAndAcknowledged()
-        Dim oProber As Prober = Connect(PT.ProberAccess)
+        Dim oStandIn As ProberStandIn = Nothing
+        Dim oProber As Prober = Connect(PT.ProberAccess, oStandIn)
         Assert.Equal(PE.None, oProber.LimitSwitchXY(True, False))
         Assert.Equal(PE.None, oProber.LimitSwitchZ(False))
+        ' Two wrong replies to the handshake fail the head 1 calls behind XYXY and ZZ.
+        oStandIn.Disturb("AK~", "x", "x")
+        Assert.Equal(PE.Timeout, oProber.LimitSwitchXYXY(True, True, True, True))
+        oStandIn.Disturb("AK~", "x", "x")
+        Assert.Equal(PE.Timeout, oProber.LimitSwitchZZ(True, True))
         oProber = SharedTHP()
         Assert.Equal(PE.None, oProber.LimitSwitchXYXY(True, False, True, False, True))
         Assert.Equal(PE.None, oProber.LimitSwitchZZ(False, True))
@@ -214,7 +220,12 @@ Public Class JobTests
 
     <Fact>
     Public Sub AcknowledgeIsAnswered()
-        Assert.Equal(PE.None, Connect(PT.ProberAccess).Acknowledge())
+        Dim oStandIn As ProberStandIn = Nothing
+        Dim oProber As Prober = Connect(PT.ProberAccess, oStandIn)
+        Assert.Equal(PE.None, oProber.Acknowledge())
+        ' A wrong reply, then none to the retry.
+        oStandIn.Disturb("AK~", "x", "")
+        Assert.Equal(PE.Timeout, oProber.Acknowledge())
     End Sub
 
     <Fact>
@@ -238,8 +249,11 @@ Public Class JobTests
 
     <Fact>
     Public Sub CalibrationSettingsAreStoredAndLoaded()
-        Dim oProber As Prober = Connect(PT.ProberAccessUSB)
+        Dim oStandIn As ProberStandIn = Nothing
+        Dim oProber As Prober = Connect(PT.ProberAccessUSB, oStandIn)
         Assert.Equal(PE.None, oProber.SetCalibrationSettings(Secure, "555-0009,250,-500,500,0,2000,0,1000,2000,3000"))
+        ' The first PX1 reply is lost, so the block is read whole from the resend.
+        oStandIn.Disturb("PX", "")
         Assert.Equal(PE.None, oProber.GetCalibrationSettings())
         Assert.Equal({"555-0009", Format(0.0025, "0.000000"), Format(-0.005, "0.000000"), Format(10.05, "###0.000000"), Format(50.2, "###0.000000"), Format(-1000.0, "0.0"), Format(3000.0, "0.0")},
             {oProber.GetSerialNumber(), oProber.GetEncoderXCorrection(), oProber.GetEncoderYCorrection(), oProber.GetShortXResolutionFactor(), oProber.GetLongXResolutionFactor(), oProber.GetHomeX(), oProber.GetHomeZ()})
@@ -253,6 +267,16 @@ Public Class JobTests
             Format(25.41, "###0.000000") & "|" & Format(25.4, "###0.000000"), Format(-11000.0, "0.0") & "|" & Format(-12000.0, "0.0"), Format(8100.0, "0.0") & "|" & Format(8200.0, "0.0")},
             {oProber.GetSerialNumber(), oProber.GetEncoderXCorrection(), oProber.GetEncoderYCorrection(), oProber.GetEncoderZCorrection(), oProber.GetLongXResolutionFactor(),
              oProber.GetShortYResolutionFactor(), oProber.GetCorrectionXResolutionFactor(), oProber.GetZResolutionFactor(), oProber.GetHomeY(), oProber.GetHomeZ()})
+
+        ' A blank Z item fails the load and leaves the XY controller selected for what follows.
+        Dim daBefore(3) As Double, daAfter(3) As Double
+        oProber.EnabledProbes(True, True)
+        Assert.Equal(PE.None, oProber.MoveXYXYDistanceCal(Secure, 1000, 2000, 3000, 4000))
+        Assert.Equal(PE.None, oProber.QueryXYXYCal(Secure, daBefore(0), daBefore(1), daBefore(2), daBefore(3)))
+        Assert.Equal(PE.None, oProber.SetCalibrationSettings(Secure, "670-0009,100,200,300,400,-500,0,0,0,1000,0,0,0,21000,11000,18000,12000", "10,,100,0,8100,8200"))
+        Assert.Equal(PE.Calibration, oProber.GetCalibrationSettings())
+        Assert.Equal(PE.None, oProber.QueryXYXYCal(Secure, daAfter(0), daAfter(1), daAfter(2), daAfter(3)))
+        Assert.Equal(daBefore, daAfter)
     End Sub
 
     <Fact>
@@ -333,14 +357,12 @@ Public Class JobTests
         oProber.SetOffetDeltas(45500, 12500, 0, 1000, 3000)
         oProber.ConvertXY2ToXY1(dX, dY)
         Assert.Equal({35500.0, 14500}, {dX, dY})
-        oProber.ConvertXY2ToXY1(dX, dY, True)
-        Assert.Equal({-34500.0, 17500}, {dX, dY})
-        dX = 50000
-        dY = 10000
         oProber.ConvertXY1ToXY2(dX, dY)
-        Assert.Equal({4500.0, 2500}, {dX, dY})
+        Assert.Equal({10000.0, 2000}, {dX, dY})
+        oProber.ConvertXY2ToXY1(dX, dY, True)
+        Assert.Equal({-9000.0, 5000}, {dX, dY})
         oProber.ConvertXY1ToXY2(dX, dY, True)
-        Assert.Equal({3500.0, 500}, {dX, dY})
+        Assert.Equal({10000.0, 2000}, {dX, dY})
     End Sub
 
     <Fact>
@@ -356,11 +378,12 @@ Public Class JobTests
     Public Sub GetImagePixelSizesGivesTheModelsCameraTable()
         Dim sMeasurement As String = "", sMeasurement2 As String = ""
         Dim oProber As New Prober
-        oProber.GetImagePixelSizes(PT.ProberTHP, False, False, sMeasurement, sMeasurement2)
+        Assert.True(oProber.GetImagePixelSizes(PT.ProberTHP, False, False, sMeasurement, sMeasurement2))
         Assert.Equal(8, sMeasurement.Split(vbTab(0)).Length)
         Assert.Equal(sMeasurement, sMeasurement2)
-        oProber.GetImagePixelSizes(PT.ProberAccessII1Pin, True, True, sMeasurement, sMeasurement2)
+        Assert.True(oProber.GetImagePixelSizes(PT.ProberAccessII1Pin, True, True, sMeasurement, sMeasurement2))
         Assert.StartsWith("34.28008" & vbTab, sMeasurement)
+        Assert.False(oProber.GetImagePixelSizes(PT.None, True, True, sMeasurement, sMeasurement2))
     End Sub
 
     <Fact>

@@ -69,12 +69,12 @@ Public Class RuleTests
         Assert.Equal(PE.None, oProber.QueryXY(dX, dY))
         Assert.Equal({0.0, 330200}, {dX, dY})
 
-        Dim dX1 As Double = 100000, dY1 As Double = 50000, dX2 As Double = 500000, dY2 As Double = -50000
+        Dim dX1 As Double = 100000, dY1 As Double = 50000, dX2 As Double = 500000, dY2 As Double = -200000
         oProber = SharedTHP()
         Assert.Equal(PE.None, oProber.MoveXYXYPosition(dX1, dY1, dX2, dY2))
-        Assert.Equal(402000.0, dX2)
+        Assert.Equal({402000.0, -108000}, {dX2, dY2})
         Assert.Equal(PE.None, oProber.QueryXYXY(dX1, dY1, dX2, dY2, True))
-        Assert.Equal({0.0, 58000}, {dX2, dY2})
+        Assert.Equal({0.0, 0}, {dX2, dY2})
     End Sub
 
     <Fact>
