@@ -593,7 +593,7 @@ Partial Public Class Prober
             msSerialNumberAlternate2Prefix = "670-"
 
             'XY correction criteria
-            mdXYShortDistanceMicrons = mcMaxCorrectionXY ' at what distance long correction is used
+            mdXYShortDistanceMicrons = 25400 ' at what distance long correction is used
             mdXYCorrectionDistanceMicrons = 1000 ' what correction distance is used for long corrections
             miXYCorrectionResolution = 1 ' number of steps correction distance is resolved into
             miXYShortResolution = 0    ' number of steps short correction distance is resolved into
@@ -820,19 +820,19 @@ Partial Public Class Prober
                         End If
                         'Calculate X, Y corrections.
                         dXDelta = dX1Position - dX1Current
-                        ' Each correction is clamped to the range -25400 to mcMaxCorrectionXY per
-                        ' pass, so a large error is closed over several passes. Example: target
+                        ' Each correction is clamped to -mcMaxCorrectionXY to mcMaxCorrectionXY
+                        ' per pass, so a large error is closed over several passes. Example: target
                         ' 10000 with current 40000 gives -30000, clamped to -25400, and the next
                         ' pass sees -4600.
-                        If dXDelta < -25400 Then
-                            dXDelta = -25400
+                        If dXDelta < -mcMaxCorrectionXY Then
+                            dXDelta = -mcMaxCorrectionXY
                         End If
                         If dXDelta > mcMaxCorrectionXY Then
                             dXDelta = mcMaxCorrectionXY
                         End If
                         dYDelta = dY1Position - dY1Current
-                        If dYDelta < -25400 Then
-                            dYDelta = -25400
+                        If dYDelta < -mcMaxCorrectionXY Then
+                            dYDelta = -mcMaxCorrectionXY
                         End If
                         If dYDelta > mcMaxCorrectionXY Then
                             dYDelta = mcMaxCorrectionXY
@@ -841,15 +841,15 @@ Partial Public Class Prober
                         ' deltas, so MoveXYXYDistance receives the X2 correction with the opposite
                         ' sign. Keep this sign if the X2 handling changes.
                         dX2Delta = dX2Current - dX2Position
-                        If dX2Delta < -25400 Then
-                            dX2Delta = -25400
+                        If dX2Delta < -mcMaxCorrectionXY Then
+                            dX2Delta = -mcMaxCorrectionXY
                         End If
                         If dX2Delta > mcMaxCorrectionXY Then
                             dX2Delta = mcMaxCorrectionXY
                         End If
                         dY2Delta = dY2Position - dY2Current
-                        If dY2Delta < -25400 Then
-                            dY2Delta = -25400
+                        If dY2Delta < -mcMaxCorrectionXY Then
+                            dY2Delta = -mcMaxCorrectionXY
                         End If
                         If dY2Delta > mcMaxCorrectionXY Then
                             dY2Delta = mcMaxCorrectionXY

@@ -7,7 +7,8 @@ Partial Public Class Prober
 
 
     ''' <summary>
-    ''' Base of the Access short-resolution denominator; see GetCalibrationSettings.
+    ''' The largest single rotation or satellite correction step, as mcMaxCorrectionXY and
+    ''' mcMaxCorrectionZ are for XY and Z.
     ''' </summary>
     Private Const mcMaxCorrectionRS As Double = 10.0
 
@@ -149,9 +150,9 @@ Partial Public Class Prober
                                     ' Short-axis factor is the reciprocal of 10 plus the reported
                                     ' value in units of 0.0001. Example: "500" gives 1 / 10.05,
                                     ' about 0.0995; "0" gives 0.1.
-                                    Me.mdXShortResolutionFactor = 1 / ((mcMaxCorrectionRS) + (Val(sItem) * 0.0001))
+                                    Me.mdXShortResolutionFactor = 1 / (10 + (Val(sItem) * 0.0001))
                                 Case 4 'Y Short Resolution
-                                    Me.mdYShortResolutionFactor = 1 / ((mcMaxCorrectionRS) + (Val(sItem) * 0.0001))
+                                    Me.mdYShortResolutionFactor = 1 / (10 + (Val(sItem) * 0.0001))
                                 Case 5 'X Long Resolution
                                     ' Long-axis factor uses a base of 50: "0" gives 0.02, "2000"
                                     ' gives 1 / 50.2, about 0.01992.

@@ -309,13 +309,13 @@ Partial Public Class Prober
             eError = SendSerialCommand("RY ")
             If eError <> ProberError.None Then Return eError
 
-            ' The VLSIP and ZenbeDor serial numbers both use miDHCalSpacing. Any unlisted serial
+            ' The VLSIP and ZenbeDor serial numbers both use rate 20000. Any unlisted serial
             ' number gets 1200, the rate the AccessUSB and AccessII routines use.
             Select Case msSerialNumber
                 Case constVLSIP1, constVLSIP2
-                    eError = SetMotorRate(miDHCalSpacing)
+                    eError = SetMotorRate(20000)
                 Case constZenbeDor, constZenbeDorPCI1, constZenbeDorUSB1, constZenbeDorUSB2, constZenbeDorUSB3, constZenbeDorUSB4, constZenbeDorUSB5, constZenbeDorUSB6, constZenbeDorUSB7
-                    eError = SetMotorRate(miDHCalSpacing)
+                    eError = SetMotorRate(20000)
                 Case Else
                     eError = SetMotorRate(1200)
             End Select

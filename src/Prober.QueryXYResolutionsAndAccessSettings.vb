@@ -531,11 +531,9 @@ Partial Public Class Prober
             ' Long conversion then throws, and the Catch returns 0 microns.
             tmpRet = dSteps / dResolutionFactor
             If bRound10 = True Then
-                ' This rounds to the nearest 10 microns. The value is divided by mcMaxCorrectionRS
-                ' and multiplied by a literal 10, so results are multiples of 10 only while that
-                ' constant is 10. CType to Long rounds halves to even: 12345 becomes 1234.5, then
-                ' 1234, then 12340; 12355 becomes 1235.5, then 1236, then 12360.
-                tmpRet = CType(tmpRet / mcMaxCorrectionRS, Long) * 10
+                ' This rounds to the nearest 10 microns. CType to Long rounds halves to even: 12345
+                ' becomes 1234.5, then 1234, then 12340; 12355 becomes 1235.5, then 1236, then 12360.
+                tmpRet = CType(tmpRet / 10, Long) * 10
             Else
                 tmpRet = CType(tmpRet, Long)
             End If

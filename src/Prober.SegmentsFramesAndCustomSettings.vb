@@ -628,9 +628,7 @@ Partial Public Class Prober
                     mgiXYRate = 2000
 
 
-                    ' Copies miDHCalSpacing as it is now, so it must be set before this runs;
-                    ' later changes to it do not reach mgiZRate.
-                    mgiZRate = miDHCalSpacing
+                    mgiZRate = 20000
 
 
                     ' Z limits are negative and grow in size from top to base.
@@ -681,7 +679,7 @@ Partial Public Class Prober
                     miCorrectQueryDelay = 100
                     mdZResolutionFactor = 0.06299212598425197
                     mgiXYRate = 4000
-                    mgiZRate = miDHCalSpacing
+                    mgiZRate = 20000
                     mdXCorrectionResolutionFactor = 0.25
                     mdYCorrectionResolutionFactor = 0.25
                     mdMaxXTravelMicrons = 405600.0
@@ -701,7 +699,7 @@ Partial Public Class Prober
                     mdXOffsetMinimum = 20320.0
                     mdXOffsetMaximum = 90000.0
                     mdYOffsetMinimum = 0.0
-                    mdYOffsetMaximum = mcMaxCorrectionXY
+                    mdYOffsetMaximum = 25400.0
                     mdZOffsetMinimum = 0.0
                     mdZOffsetMaximum = -53340.0
                 ' Same as the other MicroSystemsEng cases except for the 9600 baud rate.
@@ -711,7 +709,7 @@ Partial Public Class Prober
                     miCorrectQueryDelay = 100
                     mdZResolutionFactor = 0.06299212598425197
                     mgiXYRate = 4000
-                    mgiZRate = miDHCalSpacing
+                    mgiZRate = 20000
                     mdXCorrectionResolutionFactor = 0.25
                     mdYCorrectionResolutionFactor = 0.25
                     mdMaxXTravelMicrons = 405600.0
@@ -730,7 +728,7 @@ Partial Public Class Prober
                     mdXOffsetMinimum = 20320.0
                     mdXOffsetMaximum = 90000.0
                     mdYOffsetMinimum = 0.0
-                    mdYOffsetMaximum = mcMaxCorrectionXY
+                    mdYOffsetMaximum = 25400.0
                     mdZOffsetMinimum = 0.0
                     mdZOffsetMaximum = -53340.0
 
@@ -741,7 +739,7 @@ Partial Public Class Prober
                     miCorrectQueryDelay = 100
                     mdZResolutionFactor = 0.06299212598425197
                     mgiXYRate = 4000
-                    mgiZRate = miDHCalSpacing
+                    mgiZRate = 20000
                     mdXCorrectionResolutionFactor = 0.25
                     mdYCorrectionResolutionFactor = 0.25
                     mdMaxXTravelMicrons = 405600.0
@@ -760,7 +758,7 @@ Partial Public Class Prober
                     mdXOffsetMinimum = 20320.0
                     mdXOffsetMaximum = 90000.0
                     mdYOffsetMinimum = 0.0
-                    mdYOffsetMaximum = mcMaxCorrectionXY
+                    mdYOffsetMaximum = 25400.0
                     mdZOffsetMinimum = 0.0
                     mdZOffsetMaximum = -53340.0
                 ' Matches constL3Scope except that mdYOffsetDefault is 38400 here against 38550

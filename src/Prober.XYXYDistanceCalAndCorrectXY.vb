@@ -3,9 +3,6 @@ Option Explicit On
 
 Partial Public Class Prober
 
-    ''' <summary>
-    ''' Used as the motor rate during smooth moves, and replaced by mgiXYRate afterwards.
-    ''' </summary>
     Private Const miDHCalSpacing As Integer = 20000
     ''' <summary>
     ''' One inch in microns, the largest single correction step per axis.
@@ -195,11 +192,10 @@ Handle_THP:
             End If
 
 
-            ' Only for explicit-resolution or short moves: the motor rate is changed to
-            ' miDHCalSpacing and "RN " is sent before the move. "RY " and the normal rate follow
-            ' it.
+            ' Only for explicit-resolution or short moves: the motor rate is changed to 20000 and
+            ' "RN " is sent before the move. "RY " and the normal rate follow it.
             If bSmoothMove Then
-                SetMotorRate(miDHCalSpacing)
+                SetMotorRate(20000)
                 eError = SendSerialCommand("RN ")
                 If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
             End If

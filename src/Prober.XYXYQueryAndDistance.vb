@@ -283,10 +283,10 @@ Partial Public Class Prober
                     End If
 
                     ' bFullStep stays True only when no axis took the long or short tier, and
-                    ' always in fine mode. Only then is the rate switched to miDHCalSpacing with
-                    ' "RN " sent before the move, and mgiXYRate with "RY " restored after it.
+                    ' always in fine mode. Only then is the rate switched to 20000 with "RN "
+                    ' sent before the move, and mgiXYRate with "RY " restored after it.
                     If bFullStep Then
-                        SetMotorRate(miDHCalSpacing)
+                        SetMotorRate(20000)
                         tmperr = SendSerialCommand("RN ")
                         If tmperr <> ProberError.None Then Return tmperr
                     End If
