@@ -87,7 +87,7 @@ Partial Public Class Prober
     Public Function GetCalibrationSettings() As ProberError
 
         Dim Items() As String
-        Dim X As Integer, Z As Integer, RS As Integer, I As Integer, Q As Integer, DH As Integer
+        Dim iItem As Integer, iLocation As Integer, iSlot As Integer, iHead As Integer, iPos As Integer, iXY As Integer
         Dim rError As ProberError
         Dim sTemp As String
         Dim sItem As String
@@ -127,7 +127,7 @@ Partial Public Class Prober
 
                     If rError = ProberError.None Then
                         Items = sResult.Split(","c)
-                        X = 0
+                        iItem = 0
                         For Each sItem In Items
                             ' A blank item anywhere, including one produced by a trailing comma,
                             ' aborts with Calibration. Fields parsed before it keep their new
@@ -136,7 +136,7 @@ Partial Public Class Prober
                             If sItem = "" Then
                                 Return ProberError.Calibration
                             End If
-                            Select Case X
+                            Select Case iItem
                                 Case 0 'Serial Number
                                     Me.msSerialNumber = sItem
                                 Case 1 'Encoder X correction
@@ -169,7 +169,7 @@ Partial Public Class Prober
                                     Me.mdZHomeMoveBackMicrons = (Val(sItem))
                             End Select
 
-                            X = X + 1
+                            iItem = iItem + 1
                         Next sItem
                     Else
                         Return ProberError.Calibration
@@ -195,15 +195,15 @@ Partial Public Class Prober
                     rError = RecieveSerialData(120, sResult, 2000)
                     If rError = ProberError.None Then
                         Items = sResult.Split(","c)
-                        X = 0
+                        iItem = 0
                         For Each sItem In Items
                             ' Blank items abort with Calibration. gLastErrorInfo records the item
                             ' index and the whole reply for diagnosis.
                             If sItem = "" Then
-                                Me.gLastErrorInfo = "XY Calibration Value Blank " & X.ToString & " [" & sResult & "]"
+                                Me.gLastErrorInfo = "XY Calibration Value Blank " & iItem.ToString & " [" & sResult & "]"
                                 Return ProberError.Calibration
                             End If
-                            Select Case X
+                            Select Case iItem
                                 Case 0 'Serial Number
                                     Me.msSerialNumber = sItem
                                 Case 1 'Encoder X correction
@@ -250,7 +250,7 @@ Partial Public Class Prober
                                     Me.mdY2HomeMoveBackMicrons = -(Val(sItem))
                             End Select
 
-                            X = X + 1
+                            iItem = iItem + 1
                         Next sItem
                     Else
                         Return rError
@@ -268,18 +268,20 @@ Partial Public Class Prober
                     ' not parsed. When this receive fails, every head-tilt table keeps its
                     ' previous values and the method goes on to the Z read without reporting it.
                     If rError = ProberError.None Then
-                        For RS = 0 To 1
-                            For I = 0 To 1
-                                For Q = 0 To 2
-                                    For DH = 0 To 1
-                                        ' Command number for one head-tilt table. RS, I, Q and DH
-                                        ' count in steps of 16, 8, 2 and 1, plus 10. Q*2+DH stops
-                                        ' at 5, so PX16, PX17, PX24, PX25, PX32 and PX33 are never
-                                        ' sent, and numbers run from PX10 to PX39. Example: RS=1,
-                                        ' I=0, Q=2, DH=1 gives 16+0+4+1+10 = 31, sent as "PX31 ".
+                        For iSlot = 0 To 1
+                            For iHead = 0 To 1
+                                For iPos = 0 To 2
+                                    For iXY = 0 To 1
+                                        ' Location of one head-tilt table, as in
+                                        ' SetCalibrationPointOffsets: iSlot, iHead, iPos and iXY
+                                        ' count in steps of 16, 8, 2 and 1, plus 10. iPos*2+iXY
+                                        ' stops at 5, so PX16, PX17, PX24, PX25, PX32 and PX33 are
+                                        ' never sent, and numbers run from PX10 to PX39. Example:
+                                        ' iSlot=1, iHead=0, iPos=2, iXY=1 gives 16+0+4+1+10 = 31,
+                                        ' sent as "PX31 ".
                                         ' The first pass, all zeros, sends PX10 again.
-                                        Z = RS * 16 + I * 8 + Q * 2 + DH + 10
-                                        sCommand = "PX" & Z.ToString & " "
+                                        iLocation = iSlot * 16 + iHead * 8 + iPos * 2 + iXY + 10
+                                        sCommand = "PX" & iLocation.ToString & " "
                                         rError = SendSerialCommand(sCommand)
                                         If rError <> ProberError.None Then
                                             Return rError
@@ -291,19 +293,19 @@ Partial Public Class Prober
                                         If sResult <> "" Then
 
                                             Items = sResult.Split(","c)
-                                            X = 0
+                                            iItem = 0
 
                                             For Each sItem In Items
                                                 sTemp = sItem
-                                                ' Items fill rows six wide: item X goes to row X\6,
-                                                ' column X Mod 6, so item 13 lands in row 2, column
-                                                ' 1. Blank or non-numeric items become 0 through Val
-                                                ' instead of aborting as in the PX1 parsing. An
-                                                ' index beyond the array's bounds raises, and the
-                                                ' catch returns SoftwareError.
-                                                Me.miaDHPositionOffsets(RS, I, Q, CInt(Truncate(X / 6)), X Mod 6, DH) = CInt(Val(sTemp))
+                                                ' Items fill rows six wide: item iItem goes to row
+                                                ' iItem \ 6, column iItem Mod 6, so item 13 lands in
+                                                ' row 2, column 1. Blank or non-numeric items become
+                                                ' 0 through Val instead of aborting as in the PX1
+                                                ' parsing. An index beyond the array's bounds
+                                                ' raises, and the catch returns SoftwareError.
+                                                Me.miaDHPositionOffsets(iSlot, iHead, iPos, CInt(Truncate(iItem / 6)), iItem Mod 6, iXY) = CInt(Val(sTemp))
 
-                                                X = X + 1
+                                                iItem = iItem + 1
                                             Next sItem
 
                                         End If
@@ -340,14 +342,14 @@ Partial Public Class Prober
 
                     If rError = ProberError.None Then
                         Items = sResult.Split(","c)
-                        X = 0
+                        iItem = 0
                         For Each sItem In Items
                             If sItem = "" Then
-                                Me.gLastErrorInfo = "Z Calibration Value Blank " & X.ToString & " [" & sResult & "]"
+                                Me.gLastErrorInfo = "Z Calibration Value Blank " & iItem.ToString & " [" & sResult & "]"
                                 Me.SetMotorController("0")
                                 Return ProberError.Calibration
                             End If
-                            Select Case X
+                            Select Case iItem
                                 Case 0 'Encoder Z correction
                                     Me.mdEncoderZCorrection = Val(sItem) * 0.000001
                                 Case 1 'Encoder Z2 Correction
@@ -363,7 +365,7 @@ Partial Public Class Prober
                                     Me.mdZ2HomeMoveBackMicrons = (Val(sItem))
                             End Select
 
-                            X = X + 1
+                            iItem = iItem + 1
                         Next sItem
 
                         Me.SetMotorController("0")

@@ -19,8 +19,8 @@ Partial Public Class Prober
         Dim dX2Dest1 As Double, dY2Dest1 As Double
         Dim bValidPositions As Boolean = True
         Dim bDHUp, bValidPosition1PreMove, bValidPosition1PostMove, bValidPosition2PostMove, bValidIntermediate1PreMove, bValidIntermediate1PostMove, bValidIntermediate2PreMove, bValidIntermediate2PostMove, bValidDestination1PreMove As Boolean
-        Dim dZLocation As Double, dZDestination As Double
-        Dim dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition As Double
+        Dim dZ1Location As Double, dZ2Location As Double
+        Dim dNearX1, dNearY1, dNearX2, dNearY2 As Double
         Dim dSegment0Dist, dSegment1Dist, dSegment2Dist, dSegment3Dist, dSegment4Dist, dSegment5Dist, dSegment6Dist, dSegment7Dist, dSegment8Dist, dSegment9Dist, dSegment10Dist, dSegment11Dist, _
             dSegment12Dist, dSegment13Dist, dSegment14Dist, dSegment15Dist, dSegment16Dist, dSegment17Dist, dSegment18Dist, dSegment19Dist, dSegment20Dist, dSegment21Dist, dSegment22Dist, dSegment23Dist As Double
         Dim dPosition2X, dPosition2Y As Double
@@ -80,13 +80,13 @@ Partial Public Class Prober
                         'dSegment(origin's figure segment) (Position2)(Probe1 dest, Probe2 dest)
 
 
-                        dSegment1Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Intersect, dY1Intersect, dX2SegmentLoc, dY2SegmentLoc, dX2Dest1, dY2Dest1, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                        dSegment1Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Intersect, dY1Intersect, dX2SegmentLoc, dY2SegmentLoc, dX2Dest1, dY2Dest1, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                        dSegment2Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Intersect, dY1Intersect, dX2Dest1, dY2Dest1, dX2SegmentDest, dY2SegmentDest, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                        dSegment2Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Intersect, dY1Intersect, dX2Dest1, dY2Dest1, dX2SegmentDest, dY2SegmentDest, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                        dSegment4Dist = DistBetweenSegments(dX1Intersect, dY1Intersect, dX1Destination, dY1Destination, dX2SegmentLoc, dY2SegmentLoc, dX2Dest1, dY2Dest1, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                        dSegment4Dist = DistBetweenSegments(dX1Intersect, dY1Intersect, dX1Destination, dY1Destination, dX2SegmentLoc, dY2SegmentLoc, dX2Dest1, dY2Dest1, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                        dSegment5Dist = DistBetweenSegments(dX1Intersect, dY1Intersect, dX1Destination, dY1Destination, dX2Dest1, dY2Dest1, dX2SegmentDest, dY2SegmentDest, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                        dSegment5Dist = DistBetweenSegments(dX1Intersect, dY1Intersect, dX1Destination, dY1Destination, dX2Dest1, dY2Dest1, dX2SegmentDest, dY2SegmentDest, dNearX1, dNearY1, dNearX2, dNearY2)
 
                         ' All four pairings of the split legs, plus the combined positions, must
                         ' clear before both heads may travel in a single move.
@@ -109,50 +109,50 @@ Partial Public Class Prober
                             ' From here each pair that repeats one end point measures a leg
                             ' against a head that stands still, as used when only one head moves
                             ' at a time.
-                            dSegment0Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Intersect, dY1Intersect, dX2SegmentLoc, dY2SegmentLoc, dX2SegmentLoc, dY2SegmentLoc, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment0Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Intersect, dY1Intersect, dX2SegmentLoc, dY2SegmentLoc, dX2SegmentLoc, dY2SegmentLoc, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment3Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Intersect, dY1Intersect, dX2Dest1, dY2Dest1, dX2Dest1, dY2Dest1, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment3Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Intersect, dY1Intersect, dX2Dest1, dY2Dest1, dX2Dest1, dY2Dest1, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment6Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Intersect, dY1Intersect, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment6Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Intersect, dY1Intersect, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment7Dist = DistBetweenSegments(dX1Intersect, dY1Intersect, dX1Destination, dY1Destination, dX2SegmentLoc, dY2SegmentLoc, dX2SegmentLoc, dY2SegmentLoc, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment7Dist = DistBetweenSegments(dX1Intersect, dY1Intersect, dX1Destination, dY1Destination, dX2SegmentLoc, dY2SegmentLoc, dX2SegmentLoc, dY2SegmentLoc, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment8Dist = DistBetweenSegments(dX1Intersect, dY1Intersect, dX1Destination, dY1Destination, dX2Dest1, dY2Dest1, dX2Dest1, dY2Dest1, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment8Dist = DistBetweenSegments(dX1Intersect, dY1Intersect, dX1Destination, dY1Destination, dX2Dest1, dY2Dest1, dX2Dest1, dY2Dest1, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment9Dist = DistBetweenSegments(dX1Intersect, dY1Intersect, dX1Destination, dY1Destination, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment9Dist = DistBetweenSegments(dX1Intersect, dY1Intersect, dX1Destination, dY1Destination, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment10Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentLoc, dX2Dest1, dY2Dest1, dX1Location, dY1Location, dX1Location, dY1Location, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment10Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentLoc, dX2Dest1, dY2Dest1, dX1Location, dY1Location, dX1Location, dY1Location, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment11Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentLoc, dX2Dest1, dY2Dest1, dX1Intersect, dY1Intersect, dX1Intersect, dY1Intersect, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment11Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentLoc, dX2Dest1, dY2Dest1, dX1Intersect, dY1Intersect, dX1Intersect, dY1Intersect, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment12Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentLoc, dX2Dest1, dY2Dest1, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment12Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentLoc, dX2Dest1, dY2Dest1, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment13Dist = DistBetweenSegments(dX2Dest1, dY2Dest1, dX2SegmentDest, dY2SegmentDest, dX1Location, dY1Location, dX1Location, dY1Location, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment13Dist = DistBetweenSegments(dX2Dest1, dY2Dest1, dX2SegmentDest, dY2SegmentDest, dX1Location, dY1Location, dX1Location, dY1Location, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment14Dist = DistBetweenSegments(dX2Dest1, dY2Dest1, dX2SegmentDest, dY2SegmentDest, dX1Intersect, dY1Intersect, dX1Intersect, dY1Intersect, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment14Dist = DistBetweenSegments(dX2Dest1, dY2Dest1, dX2SegmentDest, dY2SegmentDest, dX1Intersect, dY1Intersect, dX1Intersect, dY1Intersect, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment15Dist = DistBetweenSegments(dX2Dest1, dY2Dest1, dX2SegmentDest, dY2SegmentDest, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment15Dist = DistBetweenSegments(dX2Dest1, dY2Dest1, dX2SegmentDest, dY2SegmentDest, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dNearX1, dNearY1, dNearX2, dNearY2)
 
                             ' Segments 16 to 23 are the legs of L-shaped routes. 16 and 21 move
                             ' head 1 in X then Y, and 17 and 20 in Y then X. 18 and 23 move head 2
                             ' in X then Y, and 22 and 19 in Y then X. Head 1's legs are measured
                             ' against head 2's destination, and head 2's legs against head 1's
                             ' destination.
-                            dSegment16Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Destination, dY1Location, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment16Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Destination, dY1Location, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment17Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Location, dY1Destination, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment17Dist = DistBetweenSegments(dX1Location, dY1Location, dX1Location, dY1Destination, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment18Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentLoc, dX2SegmentDest, dY2SegmentLoc, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment18Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentLoc, dX2SegmentDest, dY2SegmentLoc, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment19Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentLoc, dX2SegmentLoc, dY2SegmentDest, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment19Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentLoc, dX2SegmentLoc, dY2SegmentDest, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment20Dist = DistBetweenSegments(dX1Location, dY1Destination, dX1Destination, dY1Destination, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment20Dist = DistBetweenSegments(dX1Location, dY1Destination, dX1Destination, dY1Destination, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment21Dist = DistBetweenSegments(dX1Destination, dY1Location, dX1Destination, dY1Destination, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment21Dist = DistBetweenSegments(dX1Destination, dY1Location, dX1Destination, dY1Destination, dX2SegmentDest, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment22Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment22Dist = DistBetweenSegments(dX2SegmentLoc, dY2SegmentDest, dX2SegmentDest, dY2SegmentDest, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dNearX1, dNearY1, dNearX2, dNearY2)
 
-                            dSegment23Dist = DistBetweenSegments(dX2SegmentDest, dY2SegmentLoc, dX2SegmentDest, dY2SegmentDest, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dSegMin1Z, dSegMin2Z, dTZPosition, dTPosition)
+                            dSegment23Dist = DistBetweenSegments(dX2SegmentDest, dY2SegmentLoc, dX2SegmentDest, dY2SegmentDest, dX1Destination, dY1Destination, dX1Destination, dY1Destination, dNearX1, dNearY1, dNearX2, dNearY2)
 
                             ' VB evaluates And before Or. This reads: head 1 can move while head 2
                             ' stays at its location, and head 2 can then reach its destination
@@ -223,14 +223,14 @@ Partial Public Class Prober
                                     If Not bDHUp Then
                                         ' Saves both Z heights before the lift so the final
                                         ' MoveZZPosition can put them back.
-                                        peError = QueryZZ(dZLocation, dZDestination, -1)
+                                        peError = QueryZZ(dZ1Location, dZ2Location, -1)
                                         If peError <> ProberError.None Then
                                             MoveXYXYSegments = peError
                                             Exit Function
                                         End If
                                         ' Lifts both heads (Z to 0 at the base slot) before any XY
                                         ' retreat; bDHUp keeps this to one lift per call.
-                                        peError = MoveZZPosition(0, 0, ProberSlot.base, False, False)
+                                        peError = MoveZZPosition(0, 0, ProberSlot.Base, False, False)
                                         If peError <> ProberError.None Then
                                             MoveXYXYSegments = peError
                                             Exit Function
@@ -315,12 +315,12 @@ Partial Public Class Prober
                                             Exit Function
                                         End If
                                         If Not bDHUp Then
-                                            peError = QueryZZ(dZLocation, dZDestination, -1)
+                                            peError = QueryZZ(dZ1Location, dZ2Location, -1)
                                             If peError <> ProberError.None Then
                                                 MoveXYXYSegments = peError
                                                 Exit Function
                                             End If
-                                            peError = MoveZZPosition(0, 0, ProberSlot.base, False, False)
+                                            peError = MoveZZPosition(0, 0, ProberSlot.Base, False, False)
                                             If peError <> ProberError.None Then
                                                 MoveXYXYSegments = peError
                                                 Exit Function
@@ -348,12 +348,12 @@ Partial Public Class Prober
                                         Exit Function
                                     End If
                                     If Not bDHUp Then
-                                        peError = QueryZZ(dZLocation, dZDestination, -1)
+                                        peError = QueryZZ(dZ1Location, dZ2Location, -1)
                                         If peError <> ProberError.None Then
                                             MoveXYXYSegments = peError
                                             Exit Function
                                         End If
-                                        peError = MoveZZPosition(0, 0, ProberSlot.base, False, False)
+                                        peError = MoveZZPosition(0, 0, ProberSlot.Base, False, False)
                                         If peError <> ProberError.None Then
                                             MoveXYXYSegments = peError
                                             Exit Function
@@ -392,7 +392,7 @@ Partial Public Class Prober
             ' Z heights are restored only on this normal exit. A return above, or an exception,
             ' leaves the heads at whatever height they had.
             If bDHUp Then
-                peError = MoveZZPosition(dZLocation, dZDestination, ProberSlot.base, False, False)
+                peError = MoveZZPosition(dZ1Location, dZ2Location, ProberSlot.Base, False, False)
                 If peError <> ProberError.None Then
                     MoveXYXYSegments = peError
                     Exit Function

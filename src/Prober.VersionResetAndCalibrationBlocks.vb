@@ -517,7 +517,7 @@ Partial Public Class Prober
     End Function
 
 
-    Public Function SetCalibrationCrosshairs(ByVal ssecure As String, ByVal sXCrosshairs As String, ByVal sYCrosshairs As String, ByVal sX2Crosshairs As String, ByVal sY2Crosshairs As String) As ProberError
+    Public Function SetCalibrationCrosshairs(ByVal sSecure As String, ByVal sXCrosshairs As String, ByVal sYCrosshairs As String, ByVal sX2Crosshairs As String, ByVal sY2Crosshairs As String) As ProberError
 
         Dim iError As ProberError
         Dim sData As String = ""
@@ -525,7 +525,7 @@ Partial Public Class Prober
 
         Try
 
-            If ssecure <> "MFGRV1" Then Return ProberError.Calibration
+            If sSecure <> "MFGRV1" Then Return ProberError.Calibration
 
             If gbInit = False Then Return ProberError.NotInit
 

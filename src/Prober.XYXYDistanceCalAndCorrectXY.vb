@@ -29,9 +29,8 @@ Partial Public Class Prober
             MoveXYXYDistanceCal = eError
             Exit Function
 Handle_THP:
-            ' In VB.NET all four variables here are Long, not only the last. slPositive and
-            ' slNegative hold head 1 X and Y steps; the 2 forms hold head 2.
-            Dim slPositive, slNegative, slPositive2, slNegative2 As Long
+            ' In VB.NET all four variables here are Long, not only the last.
+            Dim slX1Steps, slY1Steps, slX2Steps, slY2Steps As Long
             ' Four slots, one per axis of the two heads.
             Dim sCommand(3) As String, sMove As String
             Dim alSteps(3) As Long
@@ -48,7 +47,7 @@ Handle_THP:
                 If Math.Abs(dX1Distance) > mdXYShortDistanceMicrons Then
                     eError = SetXResolution(miXYLongResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slPositive = MicronsToSteps(dX1Distance, mdXLongResolutionFactor)
+                    slX1Steps = MicronsToSteps(dX1Distance, mdXLongResolutionFactor)
                     ' Any long or short move turns off the smooth-move rate change for the whole
                     ' command.
                     bSmoothMove = False
@@ -56,42 +55,42 @@ Handle_THP:
                 ElseIf Math.Abs(dX1Distance) > mdXYCorrectionDistanceMicrons Then
                     eError = SetXResolution(miXYShortResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slPositive = MicronsToSteps(dX1Distance, mdXShortResolutionFactor)
+                    slX1Steps = MicronsToSteps(dX1Distance, mdXShortResolutionFactor)
                     bSmoothMove = False
                 Else
                     eError = SetXResolution(miXYCorrectionResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slPositive = MicronsToSteps(dX1Distance, mdXCorrectionResolutionFactor)
+                    slX1Steps = MicronsToSteps(dX1Distance, mdXCorrectionResolutionFactor)
                 End If
 
                 If Math.Abs(dY1Distance) > mdXYShortDistanceMicrons Then
                     eError = SetYResolution(miXYLongResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slNegative = MicronsToSteps(dY1Distance, mdYLongResolutionFactor)
+                    slY1Steps = MicronsToSteps(dY1Distance, mdYLongResolutionFactor)
                     bSmoothMove = False
 
                 ElseIf Math.Abs(dY1Distance) > mdXYCorrectionDistanceMicrons Then
                     eError = SetYResolution(miXYShortResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slNegative = MicronsToSteps(dY1Distance, mdYShortResolutionFactor)
+                    slY1Steps = MicronsToSteps(dY1Distance, mdYShortResolutionFactor)
                     bSmoothMove = False
                 Else
                     eError = SetYResolution(miXYCorrectionResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slNegative = MicronsToSteps(dY1Distance, mdYCorrectionResolutionFactor)
+                    slY1Steps = MicronsToSteps(dY1Distance, mdYCorrectionResolutionFactor)
                 End If
 
                 ' Axes with zero steps are left out, so iCommands counts only moving axes and
                 ' picks the V-count prefix.
-                If slPositive <> 0 Then
-                    sCommand(iCommands) = Int(miXMotor) & " " & slPositive & " "
-                    alSteps(iCommands) = slPositive
+                If slX1Steps <> 0 Then
+                    sCommand(iCommands) = Int(miXMotor) & " " & slX1Steps & " "
+                    alSteps(iCommands) = slX1Steps
                     iCommands += 1
                 End If
 
-                If slNegative <> 0 Then
-                    sCommand(iCommands) = Int(miYMotor) & " " & slNegative & " "
-                    alSteps(iCommands) = slNegative
+                If slY1Steps <> 0 Then
+                    sCommand(iCommands) = Int(miYMotor) & " " & slY1Steps & " "
+                    alSteps(iCommands) = slY1Steps
                     iCommands += 1
                 End If
 
@@ -99,46 +98,46 @@ Handle_THP:
                 If Math.Abs(dX2Distance) > mdXYShortDistanceMicrons Then
                     eError = SetX2Resolution(miXYLongResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slPositive2 = MicronsToSteps(dX2Distance, mdX2LongResolutionFactor)
+                    slX2Steps = MicronsToSteps(dX2Distance, mdX2LongResolutionFactor)
                     bSmoothMove = False
 
                 ElseIf Math.Abs(dX2Distance) > mdXYCorrectionDistanceMicrons Then
                     eError = SetX2Resolution(miXYShortResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slPositive2 = MicronsToSteps(dX2Distance, mdX2ShortResolutionFactor)
+                    slX2Steps = MicronsToSteps(dX2Distance, mdX2ShortResolutionFactor)
                     bSmoothMove = False
                 Else
                     eError = SetX2Resolution(miXYCorrectionResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slPositive2 = MicronsToSteps(dX2Distance, mdX2CorrectionResolutionFactor)
+                    slX2Steps = MicronsToSteps(dX2Distance, mdX2CorrectionResolutionFactor)
                 End If
 
                 If Math.Abs(dY2Distance) > mdXYShortDistanceMicrons Then
                     eError = SetY2Resolution(miXYLongResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slNegative2 = MicronsToSteps(dY2Distance, mdY2LongResolutionFactor)
+                    slY2Steps = MicronsToSteps(dY2Distance, mdY2LongResolutionFactor)
                     bSmoothMove = False
 
                 ElseIf Math.Abs(dY2Distance) > mdXYCorrectionDistanceMicrons Then
                     eError = SetY2Resolution(miXYShortResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slNegative2 = MicronsToSteps(dY2Distance, mdY2ShortResolutionFactor)
+                    slY2Steps = MicronsToSteps(dY2Distance, mdY2ShortResolutionFactor)
                     bSmoothMove = False
                 Else
                     eError = SetY2Resolution(miXYCorrectionResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slNegative2 = MicronsToSteps(dY2Distance, mdY2CorrectionResolutionFactor)
+                    slY2Steps = MicronsToSteps(dY2Distance, mdY2CorrectionResolutionFactor)
                 End If
 
-                If slPositive2 <> 0 Then
-                    sCommand(iCommands) = Int(miX2Motor) & " " & slPositive2 & " "
-                    alSteps(iCommands) = slPositive2
+                If slX2Steps <> 0 Then
+                    sCommand(iCommands) = Int(miX2Motor) & " " & slX2Steps & " "
+                    alSteps(iCommands) = slX2Steps
                     iCommands += 1
                 End If
 
-                If slNegative2 <> 0 Then
-                    sCommand(iCommands) = Int(miY2Motor) & " " & slNegative2 & " "
-                    alSteps(iCommands) = slNegative2
+                If slY2Steps <> 0 Then
+                    sCommand(iCommands) = Int(miY2Motor) & " " & slY2Steps & " "
+                    alSteps(iCommands) = slY2Steps
                     iCommands += 1
                 End If
             Else
@@ -150,20 +149,20 @@ Handle_THP:
                     'Calculate First Steps
                     eError = SetXResolution(iResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slPositive = MicronsToSteps(dX1Distance, dResolutionFactor)
+                    slX1Steps = MicronsToSteps(dX1Distance, dResolutionFactor)
                     eError = SetYResolution(iResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slNegative = MicronsToSteps(dY1Distance, dResolutionFactor)
+                    slY1Steps = MicronsToSteps(dY1Distance, dResolutionFactor)
 
-                    If slPositive <> 0 Then
-                        sCommand(iCommands) = Int(miXMotor) & " " & slPositive & " "
-                        alSteps(iCommands) = slPositive
+                    If slX1Steps <> 0 Then
+                        sCommand(iCommands) = Int(miXMotor) & " " & slX1Steps & " "
+                        alSteps(iCommands) = slX1Steps
                         iCommands += 1
                     End If
 
-                    If slNegative <> 0 Then
-                        sCommand(iCommands) = Int(miYMotor) & " " & slNegative & " "
-                        alSteps(iCommands) = slNegative
+                    If slY1Steps <> 0 Then
+                        sCommand(iCommands) = Int(miYMotor) & " " & slY1Steps & " "
+                        alSteps(iCommands) = slY1Steps
                         iCommands += 1
                     End If
                 End If
@@ -172,20 +171,20 @@ Handle_THP:
                     'Calculate Second Steps
                     eError = SetX2Resolution(iResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slPositive2 = MicronsToSteps(dX2Distance, dResolutionFactor)
+                    slX2Steps = MicronsToSteps(dX2Distance, dResolutionFactor)
                     eError = SetY2Resolution(iResolution)
                     If eError <> ProberError.None Then MoveXYXYDistanceCal = eError : Exit Function
-                    slNegative2 = MicronsToSteps(dY2Distance, dResolutionFactor)
+                    slY2Steps = MicronsToSteps(dY2Distance, dResolutionFactor)
 
-                    If slPositive2 <> 0 Then
-                        sCommand(iCommands) = Int(miX2Motor) & " " & slPositive2 & " "
-                        alSteps(iCommands) = slPositive2
+                    If slX2Steps <> 0 Then
+                        sCommand(iCommands) = Int(miX2Motor) & " " & slX2Steps & " "
+                        alSteps(iCommands) = slX2Steps
                         iCommands += 1
                     End If
 
-                    If slNegative2 <> 0 Then
-                        sCommand(iCommands) = Int(miY2Motor) & " " & slNegative2 & " "
-                        alSteps(iCommands) = slNegative2
+                    If slY2Steps <> 0 Then
+                        sCommand(iCommands) = Int(miY2Motor) & " " & slY2Steps & " "
+                        alSteps(iCommands) = slY2Steps
                         iCommands += 1
                     End If
                 End If
