@@ -17,9 +17,7 @@ Partial Public Class Prober
             End If
             Select Case ptProber
                 Case ProberType.ProberTHP
-                    Dim scCommand As String
-                    scCommand = "@" + sController
-                    Dim peError As ProberError = SendSerialCommand(scCommand)
+                    Dim peError As ProberError = SendSerialCommand("@" + sController)
                     If peError <> ProberError.None Then
                         Return peError
                     End If
@@ -312,7 +310,7 @@ Partial Public Class Prober
     ''' </summary>
     Public Function SetCommons(ByVal iCommon1 As Integer, ByVal iCommon2 As Integer) As ProberError
         Try
-            Dim iBit As System.Int32
+            Dim iBit As Integer
             Dim peError As ProberError
             'Set common lines on serial bus
             If gbInit = False Then
@@ -512,8 +510,7 @@ Partial Public Class Prober
             If gbInit = False Then
                 Return ProberError.NotInit
             End If
-            Dim peError As ProberError = SendSerialCommand("R " + iMotorRate.ToString + " RY WC ")
-            Return peError
+            Return SendSerialCommand("R " + iMotorRate.ToString + " RY WC ")
         Catch ex As Exception
             gLastErrorInfo = "Set Motor Rate Error: " + ex.Message
             Return ProberError.SoftwareError

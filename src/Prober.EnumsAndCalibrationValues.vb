@@ -113,7 +113,7 @@ Partial Public Class Prober
         End If
 
         iNumBytesRead = 4
-        erReturn = (RecieveSerialData(iNumBytesRead, psData, 1000))
+        erReturn = RecieveSerialData(iNumBytesRead, psData, 1000)
 
         ' If the receive fails, nothing is assigned and the function returns False. False can
         ' therefore mean either "not at limit" or "no answer".
@@ -291,7 +291,6 @@ Partial Public Class Prober
                         End If
                     End If
                 Case ProberType.ProberCustom
-                    Dim sDummy As String = msSerialNumber
                     If bZ1X Then
                         erReturn = SendSerialCommand("CE " & miXMotor & " ")
                         If erReturn <> ProberError.None Then

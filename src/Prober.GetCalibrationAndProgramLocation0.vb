@@ -89,7 +89,6 @@ Partial Public Class Prober
         Dim Items() As String
         Dim iItem As Integer, iLocation As Integer, iSlot As Integer, iHead As Integer, iPos As Integer, iXY As Integer
         Dim rError As ProberError
-        Dim sTemp As String
         Dim sItem As String
         Dim sCommand As String
         Dim sResult As String = ""
@@ -296,14 +295,13 @@ Partial Public Class Prober
                                             iItem = 0
 
                                             For Each sItem In Items
-                                                sTemp = sItem
                                                 ' Items fill rows six wide: item iItem goes to row
                                                 ' iItem \ 6, column iItem Mod 6, so item 13 lands in
                                                 ' row 2, column 1. Blank or non-numeric items become
                                                 ' 0 through Val instead of aborting as in the PX1
                                                 ' parsing. An index beyond the array's bounds
                                                 ' raises, and the catch returns SoftwareError.
-                                                Me.miaDHPositionOffsets(iSlot, iHead, iPos, CInt(Truncate(iItem / 6)), iItem Mod 6, iXY) = CInt(Val(sTemp))
+                                                Me.miaDHPositionOffsets(iSlot, iHead, iPos, iItem \ 6, iItem Mod 6, iXY) = CInt(Val(sItem))
 
                                                 iItem = iItem + 1
                                             Next sItem
@@ -407,7 +405,6 @@ Partial Public Class Prober
 
     Private Function SetProgramlocation0THP() As ProberError
 
-        Dim lpErrors As Integer
         Dim rError As ProberError
         Dim sResult As String = ""
         Try
@@ -549,33 +546,33 @@ Partial Public Class Prober
             ' discarded, so the original error is what the caller sees.
             rError = SendSerialCommand("@1 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("PL0 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("E0 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
 
             rError = SendSerialCommand("EN ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
 
             rError = SendSerialCommand("!IIO 2 %81 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
@@ -583,62 +580,62 @@ Partial Public Class Prober
             ' instead of %FF.
             rError = SendSerialCommand("!OB 2 1 8 0 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
             rError = SendSerialCommand("!OB 2 10 1 0 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
 
             rError = SendSerialCommand("!OB 2 11 8 0 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("!OB 2 24 1 0 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("!OB 2 25 1 0 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("!OB 2 26 1 0 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("!OB 4 2 8 %FF ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             ' The second program uses RH %33 and rate 4000 where the first used RH %63 and 3000.
             rError = SendSerialCommand("RH %33 WC ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = Me.SetMotorRate(4000)
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("RY ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
@@ -649,50 +646,50 @@ Partial Public Class Prober
 
             rError = SendSerialCommand("NCL ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("LM %FF6 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("PX2 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand(". ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("PL2 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
 
             rError = SendSerialCommand("LD 0 LD 1 WC ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("MPY 0 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("MPY 1 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
@@ -702,7 +699,7 @@ Partial Public Class Prober
             End If
             rError = SendSerialCommand("LE 0 WC LE 1 WC ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
             rError = SendSerialCommand("D 1000 ")
@@ -712,44 +709,44 @@ Partial Public Class Prober
 
             rError = SendSerialCommand("V2 0 7000 1 7000 WC ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("LD 0 LD 1 WC ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("V2 0 300 1 300 WC ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
 
             rError = SendSerialCommand("EY ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand(". ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = SendSerialCommand("SAV 1 ")
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 
             rError = RecieveSerialData(1, sResult, 10000)
             If rError <> ProberError.None Then
-                lpErrors = SendSerialCommand("@0 ")
+                SendSerialCommand("@0 ")
                 Return rError
             End If
 

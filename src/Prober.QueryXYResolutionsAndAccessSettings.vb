@@ -139,8 +139,6 @@ Partial Public Class Prober
                     ' (&H7FFFFF) is negative and becomes value minus 16777216, so &HFFFFFE
                     ' (16777214) gives -2 and &H000005 stays 5.
                     dXLocation = -(16777215 - dXLocation + 1)
-                Else
-                    dXLocation = (dXLocation)
                 End If
             Else
                 'Clear read buffer
@@ -188,8 +186,6 @@ Partial Public Class Prober
                     'Convert from possible unsigned value
                     If dXLocation > 8388607 Then
                         dXLocation = -(16777215 - dXLocation + 1)
-                    Else
-                        dXLocation = (dXLocation)
                     End If
                 Else
                     'Bad data
@@ -249,8 +245,6 @@ Partial Public Class Prober
                 If dYLocation > 8388607 Then
                     ' Same 24-bit sign conversion as for X.
                     dYLocation = -(16777215 - dYLocation + 1)
-                Else
-                    dYLocation = (dYLocation)
                 End If
             Else
                 'Clear read buffer
@@ -297,8 +291,6 @@ Partial Public Class Prober
                     'Convert from possible unsigned value
                     If dYLocation > 8388607 Then
                         dYLocation = -(16777215 - dYLocation + 1)
-                    Else
-                        dYLocation = (dYLocation)
                     End If
                 Else
                     'Bad data

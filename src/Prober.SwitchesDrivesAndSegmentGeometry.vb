@@ -28,9 +28,9 @@ Partial Public Class Prober
                         End If
                     End If
                     If bX1Switch = True Then
-                        eStatus = (SendSerialCommand("LE " & miXMotor & " WC "))
+                        eStatus = SendSerialCommand("LE " & miXMotor & " WC ")
                     Else
-                        eStatus = (SendSerialCommand("LD " & miXMotor & " WC "))
+                        eStatus = SendSerialCommand("LD " & miXMotor & " WC ")
                     End If
                     If eStatus <> ProberError.None Then
                         Return eStatus
@@ -40,9 +40,9 @@ Partial Public Class Prober
                         Return eStatus
                     End If
                     If bY1Switch = True Then
-                        eStatus = (SendSerialCommand("LE " & miYMotor & " WC "))
+                        eStatus = SendSerialCommand("LE " & miYMotor & " WC ")
                     Else
-                        eStatus = (SendSerialCommand("LD " & miYMotor & " WC "))
+                        eStatus = SendSerialCommand("LD " & miYMotor & " WC ")
                     End If
                     If eStatus <> ProberError.None Then
                         Return eStatus
@@ -52,9 +52,9 @@ Partial Public Class Prober
                         Return eStatus
                     End If
                     If bX2Switch = True Then
-                        eStatus = (SendSerialCommand("LE " & miX2Motor & " WC "))
+                        eStatus = SendSerialCommand("LE " & miX2Motor & " WC ")
                     Else
-                        eStatus = (SendSerialCommand("LD " & miX2Motor & " WC "))
+                        eStatus = SendSerialCommand("LD " & miX2Motor & " WC ")
                     End If
                     If eStatus <> ProberError.None Then
                         Return eStatus
@@ -64,14 +64,14 @@ Partial Public Class Prober
                         Return eStatus
                     End If
                     If bY2Switch = True Then
-                        eStatus = (SendSerialCommand("LE " & miY2Motor & " WC "))
+                        eStatus = SendSerialCommand("LE " & miY2Motor & " WC ")
                     Else
-                        eStatus = (SendSerialCommand("LD " & miY2Motor & " WC "))
+                        eStatus = SendSerialCommand("LD " & miY2Motor & " WC ")
                     End If
                     If eStatus <> ProberError.None Then
                         Return eStatus
                     End If
-                    eStatus = (Acknowledge())
+                    eStatus = Acknowledge()
                     If eStatus <> ProberError.None Then
                         Return eStatus
                     End If
@@ -98,24 +98,24 @@ Partial Public Class Prober
                         Return eStatus
                     End If
                     If bZ1Switch = True Then
-                        eStatus = (SendSerialCommand("LE " & miZMotor & " WC "))
+                        eStatus = SendSerialCommand("LE " & miZMotor & " WC ")
                     Else
-                        eStatus = (SendSerialCommand("LD " & miZMotor & " WC "))
+                        eStatus = SendSerialCommand("LD " & miZMotor & " WC ")
                     End If
                     If eStatus <> ProberError.None Then
                         SetMotorController("0")
                         Return eStatus
                     End If
                     If bZ2Switch = True Then
-                        eStatus = (SendSerialCommand("LE " & miZ2Motor & " WC "))
+                        eStatus = SendSerialCommand("LE " & miZ2Motor & " WC ")
                     Else
-                        eStatus = (SendSerialCommand("LD " & miZ2Motor & " WC "))
+                        eStatus = SendSerialCommand("LD " & miZ2Motor & " WC ")
                     End If
                     If eStatus <> ProberError.None Then
                         SetMotorController("0")
                         Return eStatus
                     End If
-                    eStatus = (Acknowledge())
+                    eStatus = Acknowledge()
                     If eStatus <> ProberError.None Then
                         SetMotorController("0")
                         Return eStatus

@@ -83,13 +83,13 @@ Handle_THP:
                 ' Axes with zero steps are left out, so iCommands counts only moving axes and
                 ' picks the V-count prefix.
                 If slX1Steps <> 0 Then
-                    sCommand(iCommands) = Int(miXMotor) & " " & slX1Steps & " "
+                    sCommand(iCommands) = miXMotor & " " & slX1Steps & " "
                     alSteps(iCommands) = slX1Steps
                     iCommands += 1
                 End If
 
                 If slY1Steps <> 0 Then
-                    sCommand(iCommands) = Int(miYMotor) & " " & slY1Steps & " "
+                    sCommand(iCommands) = miYMotor & " " & slY1Steps & " "
                     alSteps(iCommands) = slY1Steps
                     iCommands += 1
                 End If
@@ -130,13 +130,13 @@ Handle_THP:
                 End If
 
                 If slX2Steps <> 0 Then
-                    sCommand(iCommands) = Int(miX2Motor) & " " & slX2Steps & " "
+                    sCommand(iCommands) = miX2Motor & " " & slX2Steps & " "
                     alSteps(iCommands) = slX2Steps
                     iCommands += 1
                 End If
 
                 If slY2Steps <> 0 Then
-                    sCommand(iCommands) = Int(miY2Motor) & " " & slY2Steps & " "
+                    sCommand(iCommands) = miY2Motor & " " & slY2Steps & " "
                     alSteps(iCommands) = slY2Steps
                     iCommands += 1
                 End If
@@ -155,13 +155,13 @@ Handle_THP:
                     slY1Steps = MicronsToSteps(dY1Distance, dResolutionFactor)
 
                     If slX1Steps <> 0 Then
-                        sCommand(iCommands) = Int(miXMotor) & " " & slX1Steps & " "
+                        sCommand(iCommands) = miXMotor & " " & slX1Steps & " "
                         alSteps(iCommands) = slX1Steps
                         iCommands += 1
                     End If
 
                     If slY1Steps <> 0 Then
-                        sCommand(iCommands) = Int(miYMotor) & " " & slY1Steps & " "
+                        sCommand(iCommands) = miYMotor & " " & slY1Steps & " "
                         alSteps(iCommands) = slY1Steps
                         iCommands += 1
                     End If
@@ -177,13 +177,13 @@ Handle_THP:
                     slY2Steps = MicronsToSteps(dY2Distance, dResolutionFactor)
 
                     If slX2Steps <> 0 Then
-                        sCommand(iCommands) = Int(miX2Motor) & " " & slX2Steps & " "
+                        sCommand(iCommands) = miX2Motor & " " & slX2Steps & " "
                         alSteps(iCommands) = slX2Steps
                         iCommands += 1
                     End If
 
                     If slY2Steps <> 0 Then
-                        sCommand(iCommands) = Int(miY2Motor) & " " & slY2Steps & " "
+                        sCommand(iCommands) = miY2Motor & " " & slY2Steps & " "
                         alSteps(iCommands) = slY2Steps
                         iCommands += 1
                     End If

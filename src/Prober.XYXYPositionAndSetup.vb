@@ -19,8 +19,6 @@ Partial Public Class Prober
         ' Targets are ByRef. On success they hold the clamped values actually commanded. When a
         ' move or correction fails they are zeroed, so the caller never reads back a position that
         ' was not reached.
-        Dim bMoved As Boolean = False
-        Dim dTotalDistance As Double = 0.0
         Dim lError As ProberError
         Dim dX1Last, dY1Last, dX2Last, dY2Last As Double
         Dim dX1Delta, dY1Delta, dX2Delta, dY2Delta As Double
@@ -245,28 +243,25 @@ Partial Public Class Prober
         'or violating the cage.
         Dim bValid As Boolean = False
         Dim dSpacing As Double
-        Dim dTempX2, dTempY2 As Double
         Select Case ptProber
             Case ProberType.ProberTHP
 
-                dTempX2 = dX2
-                dTempY2 = dY2
                 'Lets check for voids first
                 'x2 cannot be less than the x1 minus the crossover value
-                If dTempX2 >= dX1 - mdXYMaximumCrossover Then
+                If dX2 >= dX1 - mdXYMaximumCrossover Then
                     ' Heads separated in Y by more than mdXYMinimumSpacing, on either side, are
                     ' accepted.
-                    If dTempY2 < dY1 - mdXYMinimumSpacing Then
+                    If dY2 < dY1 - mdXYMinimumSpacing Then
                         bValid = True
                     End If
 
-                    If dTempY2 > dY1 + mdXYMinimumSpacing Then
+                    If dY2 > dY1 + mdXYMinimumSpacing Then
                         bValid = True
                     End If
                     ' Straight-line spacing between the heads. For example, heads at 0,0 and
                     ' 3000,4000 are 5000 apart, which is accepted when mdXYMinimumSpacing is 5000
                     ' or less.
-                    dSpacing = CalculateDistance(dX1, dY1, dTempX2, dTempY2)
+                    dSpacing = CalculateDistance(dX1, dY1, dX2, dY2)
                     If dSpacing >= mdXYMinimumSpacing Then
                         bValid = True
                     End If

@@ -19,7 +19,6 @@ Partial Public Class Prober
     Public Function QueryXYXY(ByRef dX1Location As Double, ByRef dY1Location As Double, ByRef dX2Location As Double, ByRef dY2Location As Double, Optional ByVal bX2Y2 As Boolean = False, Optional ByVal iDelay As Integer = -1, Optional ByVal bProbe As Boolean = False) As ProberError
         Dim perr As ProberError
         Dim iWait As Integer
-        Dim sTmp As String = ""
 
         Try
             If Not gbInit Then Return ProberError.NotInit
@@ -81,7 +80,6 @@ Partial Public Class Prober
     ''' </summary>
     Public Function QueryXYXYCal(ByVal sSecure As String, ByRef dX1Location As Double, ByRef dY1Location As Double, ByRef dX2Location As Double, ByRef dY2Location As Double) As ProberError
         Dim perr As ProberError
-        Dim sTmp As String = ""
 
         Try
             If Not gbInit Then Return ProberError.NotInit
@@ -116,7 +114,7 @@ Partial Public Class Prober
     End Function
 
     Private Function CalAdjustQuery(ByRef dXCoordinate As Double, ByRef dYCoordinate As Double, _
-                                ByVal bZ1 As Boolean, ByVal psSlot As ProberSlot) As Int32
+                                ByVal bZ1 As Boolean, ByVal psSlot As ProberSlot) As Integer
 
         Try
 
@@ -488,7 +486,7 @@ Partial Public Class Prober
     ''' </summary>
     Private Function QueryMotorSteps(ByVal iMotor As Integer, ByRef dLocation As Double, ByVal bZ As Boolean, Optional ByVal bInvert As Boolean = False) As ProberError
 
-        Dim BytesToRead As Int32, tmperr As ProberError
+        Dim BytesToRead As Integer, tmperr As ProberError
         Dim sTmp As String = ""
 
         Try
@@ -533,8 +531,6 @@ Partial Public Class Prober
                 ' (8388608) gives -8388608.
                 If dLocation > 8388607 Then
                     dLocation = -(16777215 - dLocation + 1)
-                Else
-                    dLocation = dLocation
                 End If
             Else
                 ClearSerialReadBuffer()  'clear serial port read buffer
@@ -563,8 +559,6 @@ Partial Public Class Prober
                     ' FFFFF0 (16777200) gives -16.
                     If dLocation > 8388607 Then
                         dLocation = -(16777215 - dLocation + 1)
-                    Else
-                        dLocation = dLocation
                     End If
                 Else
                     ' When the retry also fails, the location is zeroed and the receive error is

@@ -244,10 +244,8 @@ Partial Public Class Prober
    ''' </summary>
    Public Function Init(ByVal ptProberType As ProberType, ByVal ppProberPort As ProberPort, Optional ByVal bGetCal As Boolean = True, Optional ByVal bZ1NFSAMounted As Boolean = True, Optional ByVal sActivationSerialNumber As String = "", Optional ByVal bZ2NFSAMounted As Boolean = True, Optional ByVal bWasReset As Boolean = False, Optional ByVal bAccuracyErrors As Boolean = False) As ProberError
        Dim ceError As ProberError = ProberError.None
-       Dim iReties As Integer
        Dim sComPort As String = ""
        Dim sTmp As String
-       iReties = 0
        Init = ProberError.None
 
        Try

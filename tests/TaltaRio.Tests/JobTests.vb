@@ -149,7 +149,7 @@ Public Class JobTests
     <Fact>
     Public Sub CalibrationMovesGoTheGivenDistance()
         Dim oProber As Prober = Connect(PT.ProberCustom)
-        Dim dX As Double, dY As Double, dZ As Double, dZ2 As Double
+        Dim dX As Double, dY As Double
         Assert.Equal(PE.None, oProber.MoveXYDistanceCal(Secure, 1000, -500))
         Assert.Equal(PE.None, oProber.MoveXYDistanceCal(Secure, 400, 0, True, 10, 0.25))
         Assert.Equal(PE.None, oProber.QueryXY(dX, dY))
