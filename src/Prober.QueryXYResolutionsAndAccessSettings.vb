@@ -4,21 +4,6 @@ Imports DorrovelSerial.Serial
 
 Partial Public Class Prober
 
-#Region "Variables"
-    '==============================================================================
-    ' Variables
-    '==============================================================================
-#Region "Access Specific Variables"
-
-
-
-
-
-#End Region
-#Region "Primary Prober Variables"
-
-#End Region
-#End Region
 #Region "Functions and Subroutines"
     '==============================================================================
     ' Functions and Subroutines

@@ -2,9 +2,6 @@ Imports System.Windows.Forms
 
 Partial Public Class Prober
 
-#Region "Global Variable Declarations"
-#End Region
-
 #Region "THP Specific Functions"
 
 #Region "THP - Getting Information from the Photon Center"
