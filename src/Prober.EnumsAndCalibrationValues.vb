@@ -130,16 +130,14 @@ Partial Public Class Prober
     End Function
     Public Function GetImagePixelSizes(ByVal ptProber As ProberType, ByVal bGreyCamera As Boolean, ByVal bDFK As Boolean, ByRef sMeasurement As String, ByRef sMeasurement2 As String) As Boolean
         ' The ptProber parameter hides the class field, so the choice follows the caller's value
-        ' and each case's assignment changes only the local copy.
+        ' and Case Else changes only the local copy.
         Select Case ptProber
             Case ProberType.ProberAccess
-                ptProber = ProberType.ProberAccess
                 ' Each string holds eight tab-separated values. The ProberAccess models carry 0 in
                 ' the last two places.
                 sMeasurement = "31.3531" & vbTab & "31.2208" & vbTab & "38.8938" & vbTab & "38.8938" & vbTab & _
                                 "42.4656" & vbTab & "42.5979" & vbTab & "0" & vbTab & "0"
             Case ProberType.ProberAccessUSB
-                ptProber = ProberType.ProberAccessUSB
                 If bGreyCamera Then
                     sMeasurement = "32.2659375" & vbTab & "31.943278125" & vbTab & "40.16375" & vbTab & "40.1108333" & vbTab & _
                         "43.97375" & vbTab & "43.867916666" & vbTab & "0" & vbTab & "0"
@@ -148,7 +146,6 @@ Partial Public Class Prober
                                     "42.9419" & vbTab & "42.6058" & vbTab & "0" & vbTab & "0"
                 End If
             Case ProberType.ProberAccessII1Pin
-                ptProber = ProberType.ProberAccessII1Pin
                 ' bDFK is checked before bGreyCamera, so the DFK table wins when both are set.
                 If bDFK Then
                     sMeasurement = "34.28008" & vbTab & "33.30443" & vbTab & "41.54785" & vbTab & "40.34895" & vbTab & _
@@ -165,7 +162,6 @@ Partial Public Class Prober
 
                 End If
             Case ProberType.ProberTHP
-                ptProber = ProberType.ProberTHP
                 sMeasurement = "21.580" & vbTab & "21.167" & vbTab & "28.972" & vbTab & "28.840" & vbTab & _
                                 "36.190" & vbTab & "36.132" & vbTab & "47.377" & vbTab & "47.129"
                 ' Only THP fills sMeasurement2; other types leave it as passed in. An unknown type
@@ -173,7 +169,6 @@ Partial Public Class Prober
                 sMeasurement2 = "21.580" & vbTab & "21.167" & vbTab & "28.972" & vbTab & "28.840" & vbTab & _
                                 "36.190" & vbTab & "36.132" & vbTab & "47.377" & vbTab & "47.129"
             Case ProberType.ProberCustom
-                ptProber = ProberType.ProberCustom
                 If bGreyCamera Then
                     sMeasurement = "30.9959375" & vbTab & "30.95625" & vbTab & "39.0921875" & vbTab & "38.89375" & vbTab & _
                                     "42.8625" & vbTab & "42.7566666" & vbTab & "60.245625" & vbTab & "59.901666"

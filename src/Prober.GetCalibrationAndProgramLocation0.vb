@@ -777,7 +777,6 @@ Partial Public Class Prober
     Private Function SetProgramlocation0Access() As ProberError
 
         Dim rError As ProberError
-        Dim sResult As String = ""
 
         Try
 

@@ -470,7 +470,6 @@ Partial Public Class Prober
     Public Function SetProgramLocation0() As ProberError
 
         Dim eError As ProberError = ProberError.None
-        Dim sData As String = ""
 
         Try
             If gbInit = False Then Return ProberError.NotInit
